@@ -578,8 +578,8 @@ Public Class main
     End Function
     Private Sub GetCurentServerVersion()
         Dim serv As String = Nothing
-        If Configuration.ConfigurationManager.AppSettings("forceversion_beta") IsNot Nothing Then
-            currentSvrVersion_beta = Configuration.ConfigurationManager.AppSettings("forceversion_beta")
+        If System.Configuration.ConfigurationManager.AppSettings("forceversion_beta") IsNot Nothing Then
+            currentSvrVersion_beta = System.Configuration.ConfigurationManager.AppSettings("forceversion_beta")
             current_site_beta = variables.site1_beta
         Else
 
@@ -598,8 +598,8 @@ Public Class main
             currentSvrVersion_beta = serv
             serv = Nothing
         End If
-        If Configuration.ConfigurationManager.AppSettings("forceversion_pro") IsNot Nothing Then
-            currentSvrVersion_pro = Configuration.ConfigurationManager.AppSettings("forceversion_pro")
+        If System.Configuration.ConfigurationManager.AppSettings("forceversion_pro") IsNot Nothing Then
+            currentSvrVersion_pro = System.Configuration.ConfigurationManager.AppSettings("forceversion_pro")
             current_site_pro = variables.site1_pro
         Else
 
