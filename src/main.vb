@@ -202,7 +202,7 @@ Public Class main
 
                     Dim start_info As New ProcessStartInfo("regsvr32.exe")
                     start_info.UseShellExecute = False
-                    start_info.Arguments = " /s " + Replace(el.installpath + el.name, "/", "\")
+                    start_info.Arguments = " /s """ + Replace(el.installpath & IIf(el.location Is Nothing, "/", "/" + el.location + "/") & el.name, "/", "\") + """"
                     Dim reg As New Process With {.StartInfo = start_info}
                     reg.Start()
                     reg.Close()
@@ -341,7 +341,7 @@ Public Class main
                     Dim start_info As New ProcessStartInfo("regsvr32.exe")
                     start_info.UseShellExecute = False
 
-                    start_info.Arguments = " /s " + Replace(el.installpath + el.name, "/", "\")
+                    start_info.Arguments = " /s """ + Replace(el.installpath & IIf(el.location Is Nothing, "/", "/" + el.location + "/") & el.name, "/", "\") + """"
 
                     Dim reg As New Process With {.StartInfo = start_info}
                     reg.Start()
