@@ -70,8 +70,8 @@ Public Class main
         ' just for test
         currentEnv = version.BETA
         log("currentEnv=" + currentEnv.ToString, "velrirex_installer.log", False)
-        If IO.File.Exists(My.Application.Info.DirectoryPath + "\custlogo.png") Then
-            PictureBox1.Image = System.Drawing.Image.FromFile(My.Application.Info.DirectoryPath + "\custlogo.png")
+        If IO.File.Exists(My.Application.Info.DirectoryPath + "/custlogo.png") Then
+            PictureBox1.Image = System.Drawing.Image.FromFile(My.Application.Info.DirectoryPath + "/custlogo.png")
             PictureBox3.Visible = True
 
         End If
@@ -469,7 +469,7 @@ Public Class main
             CrossSetStatus(Replace(My.Resources._failed, "@filename", f.serverfolder + f.location + " FILE= " + f.name), 0, 0, 0, False)
             log(e.Error.Message, "velrirex_installer.log", False)
             If Not f.background Then
-                Button1.Invoke(ptrDlgClose)
+                Me.Invoke(ptrDlgClose)
             End If
 
 
