@@ -35,14 +35,10 @@ Public Class Launcher
 
     Public ReadOnly Property Log As String
         Get
-            Return ReadIfExists("velrirex_installer.log")
+            Dim file As String = Path.Combine(Folder, "velrirex_installer.log")
+            Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
         End Get
     End Property
-
-    Public Function ReadIfExists(name As String) As String
-        Dim file As String = Path.Combine(Folder, name)
-        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
-    End Function
 
     ' The client stand-in writes VelrirexClient.log in the working folder when it starts.
     Public Function ClientStarted() As Boolean
