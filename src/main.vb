@@ -67,8 +67,8 @@ Public Class main
         ElseIf executablepath.EndsWith("pro\") Then
             currentEnv = version.RELEASE
         End If
-        ' just for test
-        currentEnv = version.BETA
+        ' started from neither install folder: beta
+        If currentEnv = version.UNKNOWN Then currentEnv = version.BETA
         log("currentEnv=" + currentEnv.ToString, "velrirex_installer.log", False)
         If IO.File.Exists(My.Application.Info.DirectoryPath + "/custlogo.png") Then
             PictureBox1.Image = System.Drawing.Image.FromFile(My.Application.Info.DirectoryPath + "/custlogo.png")
