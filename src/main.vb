@@ -470,6 +470,8 @@ Public Class main
             log(e.Error.Message, "velrirex_installer.log", False)
             If Not f.background Then
                 Me.Invoke(ptrDlgClose)
+            Else
+                installbackgroundends = True
             End If
 
 

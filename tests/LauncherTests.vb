@@ -92,6 +92,12 @@ Public Class LauncherTests
             Assert.True(app.RunUntilLogged("(404)"))
             Assert.False(app.ClientStarted())
         End Using
+        ' A failed download of the background environment does not keep the launcher from ending.
+        Using repo As New Repository, app As New Launcher(repo.Url)
+            File.Delete(repo.Folder + "/pro/2.0/settings.ini")
+            app.Run()
+            Assert.True(app.ClientStarted())
+        End Using
     End Sub
 
     <Fact>
