@@ -94,7 +94,7 @@ Public Class main
         log("Launcher is starting...", "velrirex_installer.log", False)
 
         GetCurentServerVersion()
-        If current_site_pro Is Nothing Then
+        If current_site_pro Is Nothing OrElse current_site_beta Is Nothing Then
             log(My.Resources._all_repositories_unavailable, "velrirex_installer.log", True)
             MsgBox(My.Resources._all_repositories_unavailable, vbCritical, My.Resources._critical_error)
             End

@@ -75,6 +75,11 @@ Public Class LauncherTests
         Using app As New Launcher(Repository.UnusedUrl())
             Assert.True(app.RunUntilLogged("No update repository is available"))
         End Using
+        Using repo As New Repository, app As New Launcher(repo.Url)
+            app.Configure("site1_beta", Repository.UnusedUrl() + "beta/")
+            app.Configure("site2_beta", Repository.UnusedUrl() + "beta/")
+            Assert.True(app.RunUntilLogged("No update repository is available"))
+        End Using
     End Sub
 
     <Fact>
