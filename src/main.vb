@@ -461,7 +461,13 @@ Public Class main
             End If
             If f.isZip Then
                 log("Uncompress " + f.location + "/" + f.name, "velrirex_installer.log", True)
-                System.IO.Compression.ZipFile.ExtractToDirectory(localdir + f.name, localdir)
+                Using zip As System.IO.Compression.ZipArchive = System.IO.Compression.ZipFile.OpenRead(localdir + f.name)
+                    For Each entry As System.IO.Compression.ZipArchiveEntry In zip.Entries
+                        If entry.FullName.Split("/"c, "\"c).Contains("..") Then Continue For
+                        Directory.CreateDirectory(localdir + entry.FullName.Substring(0, entry.FullName.Length - entry.Name.Length))
+                        If entry.Name <> "" Then System.IO.Compression.ZipFileExtensions.ExtractToFile(entry, localdir + entry.FullName, True)
+                    Next
+                End Using
 
             End If
         Else

@@ -106,9 +106,12 @@ Public Class LauncherTests
     End Sub
 
     <Fact>
-    Public Sub ClientConfigIsFetchedAgainOnlyWhenItsConfigVersionDiffers()
+    Public Sub UpdateExtractsZipsOverOldFilesAndFetchesClientConfigOnlyWhenItsConfigVersionDiffers()
         Using repo As New Repository, app As New Launcher(repo.Url)
+            Dim filelist As String = repo.Folder + "/beta/1.0/filelist.xml"
+            File.WriteAllText(filelist, File.ReadAllText(filelist).Replace("<zip update=""no"">", "<zip version=""2"">"))
             app.Run()
+            File.WriteAllText(Install + "beta/assets/sky.txt", "old")
             Dim betaConfig As String = Install + "beta/VelrirexClient.exe.config", proConfig As String = Install + "pro/VelrirexClient.exe.config"
             File.WriteAllText(betaConfig, File.ReadAllText(betaConfig).Replace("value=""3""", "value=""2"""))
             Dim kept As String = File.ReadAllText(proConfig) + "<!-- kept -->"
@@ -118,6 +121,7 @@ Public Class LauncherTests
             app.Run()
             Assert.Equal(File.ReadAllText(repo.Folder + "/beta/1.0/VelrirexClient.exe.config"), File.ReadAllText(betaConfig))
             Assert.Equal(kept, File.ReadAllText(proConfig))
+            Assert.StartsWith("Sample asset", File.ReadAllText(Install + "beta/assets/sky.txt"))
         End Using
     End Sub
 
