@@ -637,7 +637,7 @@ Public Class main
                     basedir = d.RootDirectory.Name + "drarezo/velrirex5/"
 
                     If Not IO.File.Exists(basedir + "quaralia.version") Then
-                        IO.File.Create(basedir + "quaralia.version")
+                        IO.File.Create(basedir + "quaralia.version").Close()
                         CleanShortCut("C:\drarezo\velrirex5\beta\quaralia.exe")
 
                     End If
