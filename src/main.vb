@@ -157,7 +157,7 @@ Public Class main
                                                                          Return False
                                                                      End Function).Count
 
-        filesToINstall = filelist_background.Where(Function(el As file)
+        Dim filesToINstall As Integer = filelist_background.Where(Function(el As file)
                                                        If Not el.isDir Then
                                                            If el.localversion <> el.version Or (el.localversion Is Nothing) Then
                                                                If el.type <> "lnk" Then
@@ -453,10 +453,10 @@ Public Class main
 
             log("Success download  " + f.serverfolder + "/" + f.location + "/" + f.name, "velrirex_installer.log", True)
 
-            DownloadedFiles += 1
             If f.background Then
                 cango_background = True
             Else
+                DownloadedFiles += 1
                 cango_live = True
             End If
             If f.isZip Then
@@ -504,7 +504,7 @@ Public Class main
             Label1.ForeColor = System.Drawing.Color.Black
             Label1.Text = My.Resources._downloading + " " + filename + " ( " & Math.Round(received / 1000) & " " + My.Resources._of + " " & Math.Round(total / 1000) & "  Kb.) " + progress + " % " + My.Resources._downloaded
             Panel2.Width = (Me.Width - 46) * progress / 100
-            Panel1.Width = (Me.Width - 46) / filesToINstall * (DownloadedFiles + 1) + (Me.Width - 46) / filesToINstall * progress / 100
+            If filesToINstall > 0 Then Panel1.Width = (Me.Width - 46) / filesToINstall * (DownloadedFiles + 1) + (Me.Width - 46) / filesToINstall * progress / 100
             Panel1.Refresh()
         Else
             Label1.Text = filename

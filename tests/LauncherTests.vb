@@ -30,6 +30,10 @@ Public Class LauncherTests
             Assert.Contains("Velrirex is up to date... Have a nice flight", app.Log)
             Assert.DoesNotContain("Try to download", app.Log)
             Assert.True(app.ClientStarted())
+            ' Only the background environment out of date.
+            File.Delete(Install + "pro/settings.ini")
+            app.Run()
+            Assert.True(File.Exists(Install + "pro/settings.ini"))
         End Using
     End Sub
 
