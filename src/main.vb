@@ -116,7 +116,6 @@ Public Class main
         End If
 
         Try
-            Dim startinfo As New Process
             Process.Start(strPath + "/VelrirexClient.exe")
             log(strPath + "/VelrirexClient.exe", "velrirex_installer.log", False)
         Catch ex As Exception
