@@ -422,8 +422,7 @@ Public Class main
             Directory.CreateDirectory(localdir)
         End If
 
-        Dim serverURL As String = Replace(f.serverfolder + "\" & IIf(f.location Is Nothing, Nothing, "/" + f.location + "/") & f.name, "\\", "/")
-        serverURL = f.serverfolder
+        Dim serverURL As String = f.serverfolder
         If f.location IsNot Nothing Then
             If Not serverURL.EndsWith("/") Then serverURL += "/"
             serverURL += f.location
