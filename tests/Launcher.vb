@@ -62,10 +62,16 @@ Public Class Launcher
         Process = Process.Start(info)
     End Sub
 
+    ' Kill returns before the process has ended; a second Kill of it throws.
+    Private Sub Kill()
+        Process.Kill()
+        Process.WaitForExit()
+    End Sub
+
     ' Runs the launcher until it ends by itself.
     Public Sub Run()
         Start()
-        If Not Process.WaitForExit(60000) Then Process.Kill()
+        If Not Process.WaitForExit(60000) Then Kill()
         Assert.True(Process.HasExited AndAlso Process.ExitCode = 0, "the launcher did not end by itself" + vbLf + Log)
     End Sub
 
@@ -78,7 +84,7 @@ Public Class Launcher
         End While
         Threading.Thread.Sleep(2000)
         Dim waiting As Boolean = Log.Contains(text) AndAlso Not Process.HasExited
-        If Not Process.HasExited Then Process.Kill()
+        If Not Process.HasExited Then Kill()
         Return waiting
     End Function
 
@@ -92,7 +98,7 @@ Public Class Launcher
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Process IsNot Nothing AndAlso Not Process.HasExited Then Process.Kill()
+        If Process IsNot Nothing AndAlso Not Process.HasExited Then Kill()
         Directory.Delete(Folder, True)
         RemoveInstall()
     End Sub
